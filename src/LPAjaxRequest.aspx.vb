@@ -26,6 +26,12 @@ Public Class LP_LPAjaxRequest
         End Get
     End Property
 
+    Protected Overrides ReadOnly Property SupportAutoEvents() As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
 #Region "                                                   PROPERTY PROCEDURE                                        "
 
 #Region "Page Load"
@@ -41,7 +47,7 @@ Public Class LP_LPAjaxRequest
                 Case "LP_TestCountReport"
                     TestCountReport(Request("RefHosp"), Request("FrmDate"), Request("Todate"), Request("type"))
                 Case "LP_LabResult"
-                    getLPLabResults(Request("FrmDate"), Request("Todate"))
+                    Response.Write(getLPLabResults(Request("FrmDate"), Request("Todate")))
                 Case "LP_ProcedureWiseCountReport"
                     ProcedureWiseCount(Request("RefHosp"), Request("FrmDate"), Request("Todate"), Request("type"))
                 Case "LP_CancelledTestCountReport"
@@ -58,7 +64,52 @@ Public Class LP_LPAjaxRequest
     End Sub
 
     Private Function getLPLabResults(ByVal fromDate As Date, ByVal todate As Date) As String
+        Dim objData As New Cylaza.Sysatro.CAS.Domain.LabPortalBLL
+        Dim dtData As New DataTable, objGenFunction As New GenFunction
+        Dim stHTML As New System.Text.StringBuilder
+        Dim index As Integer = 0
+        Try
 
+            dtData = objData.GetLabResults(fromDate, todate)
+
+            stHTML.AppendLine("    <table width='100%' border='0' cellspacing='0' cellpadding='0' class='CommonTable dataTable'   id='tblList' style='border:none !important;'>")
+            stHTML.AppendLine("    <thead>")
+            stHTML.AppendLine("<tr>")
+            stHTML.AppendLine("<td  colspan='10' style='text-align:center;height: 20px;font-size: 16px !important;font-weight: bold;background-color:#dddddd'> <b>Lab Results</b></td>")
+            stHTML.AppendLine("</tr>")
+            stHTML.AppendLine("    <tr style='border:none !important;'>")
+            stHTML.AppendLine("    <th style='width:5%;'> Sl# </th>")
+            stHTML.AppendLine("    <th style='width:10%;'> Patient ID </th>")
+            stHTML.AppendLine("    <th style='width:20%;'> Patient Name</th>")
+            stHTML.AppendLine("    <th style='width:20%;'> Procedure Name</th>")
+            stHTML.AppendLine("    <th style='width:10%;text-align:left'>  Bill Date</th>")
+            stHTML.AppendLine("    <th style='width:5%;text-align:left'>  Bill#</th>")
+            stHTML.AppendLine("    <th style='width:30%;text-align:left'>  Result</th>")
+            stHTML.AppendLine("   </tr>")
+            stHTML.AppendLine("     </thead>")
+            stHTML.AppendLine("     <tbody >")
+            For Each dr As DataRow In dtData.Rows
+                index = index + 1
+                stHTML.AppendLine("<tr>")
+                stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
+                stHTML.AppendLine("<td style='width:10%;'>" & dr("Patient#") & "</td>")
+                If Not IsDBNull(dr("PatientName")) Then
+                    stHTML.AppendLine("<td style='width:20%;'>" & StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase) & "</td>")
+                Else
+                    stHTML.AppendLine("<td style='width:20% !important'></td>")
+                End If
+                stHTML.AppendLine("<td style='width:20%;'>" & StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase) & "</td>")
+                stHTML.AppendLine("<td style='width:10%;'>" & dr("Bill Date") & "</td>")
+                stHTML.AppendLine("<td style='width:5%;'>" & dr("Bill#") & "</td>")
+                stHTML.AppendLine("<td style='width:30%;'>" & dr("Result") & "</td>")
+                stHTML.AppendLine("</tr>")
+            Next
+            stHTML.AppendLine("  </tbody></table>")
+
+        Catch ex As Exception
+            objGenFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+        End Try
+        Return stHTML.ToString()
     End Function
     Private Sub CancelledTestCountReport(ByVal refhosp As String, Optional ByVal frmdate As String = Nothing, Optional ByVal tdate As String = Nothing, Optional ByVal type As String = "")
         Dim objData As New Cylaza.Sysatro.CAS.Domain.LabPortalBLL
