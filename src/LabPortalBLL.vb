@@ -2,8 +2,10 @@ Namespace Cylaza.Sysatro.CAS.Domain
     Public Class LabPortalBLL
 
         Private Const TestColumns As String = "SELECT ProcedureName AS ""Procedure Name"", PatientID AS ""Patient#"", PatientName, BillDate AS ""Bill Date"", BillNo AS ""Bill#"""
-        Private Const BillFilter As String = " FROM LabTest WHERE RefHosp = @RefHosp AND BillDate >= @FromDate AND BillDate < @ToDate AND (@Type = '' OR PatientType = @Type)"
+        Private Const DateFilter As String = " FROM LabTest WHERE BillDate >= @FromDate AND BillDate < @ToDate"
+        Private Const BillFilter As String = DateFilter & " AND RefHosp = @RefHosp AND (@Type = '' OR PatientType = @Type)"
         Private Const NotCancelled As String = " AND Cancelled = 0"
+        Private Const ResultDone As String = NotCancelled & " AND ResultEntered = 1 AND ResultChecked = 1"
         Private Const TestOrder As String = " ORDER BY ProcedureName, BillDate"
 
         Public Function GetTestcounts(ByVal refhosp As String, ByVal FromDate As DateTime, ByVal ToDate As DateTime, ByVal type As String) As DataTable
@@ -20,7 +22,7 @@ Namespace Cylaza.Sysatro.CAS.Domain
         End Function
 
         Public Function GetCompleatedTestcounts(ByVal refhosp As String, ByVal FromDate As DateTime, ByVal ToDate As DateTime, ByVal type As String) As DataTable
-            Return GetTable(TestColumns & BillFilter & NotCancelled & " AND ResultEntered = 1 AND ResultChecked = 1" & TestOrder, refhosp, FromDate, ToDate, type)
+            Return GetTable(TestColumns & BillFilter & ResultDone & TestOrder, refhosp, FromDate, ToDate, type)
         End Function
 
         Public Function GetProcedureWisecounts(ByVal refhosp As String, ByVal FromDate As DateTime, ByVal ToDate As DateTime, ByVal type As String) As DataTable
@@ -29,7 +31,7 @@ Namespace Cylaza.Sysatro.CAS.Domain
         End Function
 
         Public Function GetLabResults(ByVal FromDate As DateTime, ByVal ToDate As DateTime) As DataTable
-            Return GetTable(TestColumns & ", Result FROM LabTest WHERE BillDate >= @FromDate AND BillDate < @ToDate AND ResultEntered = 1 AND ResultChecked = 1" & NotCancelled & TestOrder, "", FromDate, ToDate, "")
+            Return GetTable(TestColumns & ", Result" & DateFilter & ResultDone & TestOrder, "", FromDate, ToDate, "")
         End Function
 
         ' Runs strSQL on the lab database with the bill filter's values; ToDate's whole day is included.
