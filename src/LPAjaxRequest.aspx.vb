@@ -92,16 +92,20 @@ Public Class LP_LPAjaxRequest
                 index = index + 1
                 stHTML.AppendLine("<tr>")
                 stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
-                stHTML.AppendLine("<td style='width:10%;'>" & dr("Patient#") & "</td>")
+                stHTML.AppendLine("<td style='width:10%;'>" & HttpUtility.HtmlEncode(dr("Patient#")) & "</td>")
                 If Not IsDBNull(dr("PatientName")) Then
-                    stHTML.AppendLine("<td style='width:20%;'>" & StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase) & "</td>")
+                    stHTML.AppendLine("<td style='width:20%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase)) & "</td>")
                 Else
                     stHTML.AppendLine("<td style='width:20% !important'></td>")
                 End If
-                stHTML.AppendLine("<td style='width:20%;'>" & StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase) & "</td>")
+                If Not IsDBNull(dr("Procedure Name")) Then
+                    stHTML.AppendLine("<td style='width:20%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase)) & "</td>")
+                Else
+                    stHTML.AppendLine("<td style='width:20% !important'></td>")
+                End If
                 stHTML.AppendLine("<td style='width:10%;'>" & dr("Bill Date") & "</td>")
-                stHTML.AppendLine("<td style='width:5%;'>" & dr("Bill#") & "</td>")
-                stHTML.AppendLine("<td style='width:30%;'>" & dr("Result") & "</td>")
+                stHTML.AppendLine("<td style='width:5%;'>" & HttpUtility.HtmlEncode(dr("Bill#")) & "</td>")
+                stHTML.AppendLine("<td style='width:30%;'>" & HttpUtility.HtmlEncode(dr("Result")) & "</td>")
                 stHTML.AppendLine("</tr>")
             Next
             stHTML.AppendLine("  </tbody></table>")
@@ -145,19 +149,19 @@ Public Class LP_LPAjaxRequest
             stHTML.AppendLine("     <tbody >")
             If dtData.Rows.Count > 0 Then
                 For Each dr As DataRow In dtData.Rows
-                    ProcedureName = CStr(dr("Procedure Name"))
+                    ProcedureName = dr("Procedure Name").ToString()
                     If (precNme <> ProcedureName) Then
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
-                        stHTML.AppendLine("<td style='width:10%;'>" & dr("Patient#") & "</td>")
+                        stHTML.AppendLine("<td style='width:10%;'>" & HttpUtility.HtmlEncode(dr("Patient#")) & "</td>")
                         If Not IsDBNull(dr("PatientName")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase)) & "</td>")
                         Else
                             stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Procedure Name")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase)) & "</td>")
                         Else
                             stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
@@ -167,7 +171,7 @@ Public Class LP_LPAjaxRequest
                             stHTML.AppendLine("<td style='width:10% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Bill#")) Then
-                            stHTML.AppendLine("<td style='width:5%;'>" & dr("Bill#") & "</td>")
+                            stHTML.AppendLine("<td style='width:5%;'>" & HttpUtility.HtmlEncode(dr("Bill#")) & "</td>")
                         Else
                             stHTML.AppendLine("<td style='width:5% !important'></td>")
                         End If
@@ -176,14 +180,14 @@ Public Class LP_LPAjaxRequest
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
-                        stHTML.AppendLine("<td style='width:10%;'>" & dr("Patient#") & "</td>")
+                        stHTML.AppendLine("<td style='width:10%;'>" & HttpUtility.HtmlEncode(dr("Patient#")) & "</td>")
                         If Not IsDBNull(dr("PatientName")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase)) & "</td>")
                         Else
                             stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Procedure Name")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase)) & "</td>")
                         Else
                             stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
@@ -193,7 +197,7 @@ Public Class LP_LPAjaxRequest
                             stHTML.AppendLine("<td style='width:10% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Bill#")) Then
-                            stHTML.AppendLine("<td style='width:5%;'>" & dr("Bill#") & "</td>")
+                            stHTML.AppendLine("<td style='width:5%;'>" & HttpUtility.HtmlEncode(dr("Bill#")) & "</td>")
                         Else
                             stHTML.AppendLine("<td style='width:5% !important'></td>")
                         End If
@@ -201,9 +205,8 @@ Public Class LP_LPAjaxRequest
                     End If
                     precNme = CStr(ProcedureName)
                 Next
-                stHTML.AppendLine("  </tbody></table>")
-
             End If
+            stHTML.AppendLine("  </tbody></table>")
             Response.Write(stHTML.ToString())
 
         Catch ex As Exception
@@ -245,50 +248,65 @@ Public Class LP_LPAjaxRequest
             stHTML.AppendLine("     <tbody >")
             If dtData.Rows.Count > 0 Then
                 For Each dr As DataRow In dtData.Rows
-                    ProcedureName = CStr(dr("Procedure Name"))
+                    ProcedureName = dr("Procedure Name").ToString()
                     If (precNme <> ProcedureName) Then
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
-                        stHTML.AppendLine("<td style='width:10%;'>" & dr("Patient#") & "</td>")
+                        stHTML.AppendLine("<td style='width:10%;'>" & HttpUtility.HtmlEncode(dr("Patient#")) & "</td>")
                         If Not IsDBNull(dr("PatientName")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase)) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Procedure Name")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase)) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Bill Date")) Then
                             stHTML.AppendLine("<td style='width:10%;'>" & dr("Bill Date") & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:10% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Bill#")) Then
-                            stHTML.AppendLine("<td style='width:5%;'>" & dr("Bill#") & "</td>")
+                            stHTML.AppendLine("<td style='width:5%;'>" & HttpUtility.HtmlEncode(dr("Bill#")) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:5% !important'></td>")
                         End If
                         stHTML.AppendLine("</tr>")
                     Else
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
-                        stHTML.AppendLine("<td style='width:10%;'>" & dr("Patient#") & "</td>")
+                        stHTML.AppendLine("<td style='width:10%;'>" & HttpUtility.HtmlEncode(dr("Patient#")) & "</td>")
                         If Not IsDBNull(dr("PatientName")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase)) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Procedure Name")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase)) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Bill Date")) Then
                             stHTML.AppendLine("<td style='width:10%;'>" & dr("Bill Date") & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:10% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Bill#")) Then
-                            stHTML.AppendLine("<td style='width:5%;'>" & dr("Bill#") & "</td>")
+                            stHTML.AppendLine("<td style='width:5%;'>" & HttpUtility.HtmlEncode(dr("Bill#")) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:5% !important'></td>")
                         End If
 
                         stHTML.AppendLine("</tr>")
                     End If
                     precNme = CStr(ProcedureName)
                 Next
-                stHTML.AppendLine("  </tbody></table>")
-
             End If
+            stHTML.AppendLine("  </tbody></table>")
             Response.Write(stHTML.ToString())
 
         Catch ex As Exception
@@ -331,50 +349,65 @@ Public Class LP_LPAjaxRequest
             stHTML.AppendLine("     <tbody >")
             If dtData.Rows.Count > 0 Then
                 For Each dr As DataRow In dtData.Rows
-                    ProcedureName = CStr(dr("Procedure Name"))
+                    ProcedureName = dr("Procedure Name").ToString()
                     If (precNme <> ProcedureName) Then
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
-                        stHTML.AppendLine("<td style='width:10%;'>" & dr("Patient#") & "</td>")
+                        stHTML.AppendLine("<td style='width:10%;'>" & HttpUtility.HtmlEncode(dr("Patient#")) & "</td>")
                         If Not IsDBNull(dr("PatientName")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase)) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Procedure Name")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase)) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Bill Date")) Then
                             stHTML.AppendLine("<td style='width:10%;'>" & dr("Bill Date") & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:10% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Bill#")) Then
-                            stHTML.AppendLine("<td style='width:5%;'>" & dr("Bill#") & "</td>")
+                            stHTML.AppendLine("<td style='width:5%;'>" & HttpUtility.HtmlEncode(dr("Bill#")) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:5% !important'></td>")
                         End If
                         stHTML.AppendLine("</tr>")
                     Else
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
-                        stHTML.AppendLine("<td style='width:10%;'>" & dr("Patient#") & "</td>")
+                        stHTML.AppendLine("<td style='width:10%;'>" & HttpUtility.HtmlEncode(dr("Patient#")) & "</td>")
                         If Not IsDBNull(dr("PatientName")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase)) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Procedure Name")) Then
-                            stHTML.AppendLine("<td style='width:25%;'>" & StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:25%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase)) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:25% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Bill Date")) Then
                             stHTML.AppendLine("<td style='width:10%;'>" & dr("Bill Date") & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:10% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Bill#")) Then
-                            stHTML.AppendLine("<td style='width:5%;'>" & dr("Bill#") & "</td>")
+                            stHTML.AppendLine("<td style='width:5%;'>" & HttpUtility.HtmlEncode(dr("Bill#")) & "</td>")
+                        Else
+                            stHTML.AppendLine("<td style='width:5% !important'></td>")
                         End If
 
                         stHTML.AppendLine("</tr>")
                     End If
                     precNme = CStr(ProcedureName)
                 Next
-                stHTML.AppendLine("  </tbody></table>")
-
             End If
+            stHTML.AppendLine("  </tbody></table>")
             Response.Write(stHTML.ToString())
 
         Catch ex As Exception
@@ -420,19 +453,19 @@ Public Class LP_LPAjaxRequest
             stHTML.AppendLine("     <tbody >")
             If dtData.Rows.Count > 0 Then
                 For Each dr As DataRow In dtData.Rows
-                    ProcedureName = CStr(dr("Procedure Name"))
+                    ProcedureName = dr("Procedure Name").ToString()
                     If (precNme <> ProcedureName) Then
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:1% !important'>" & CStr(index) & "</td>")
-                        stHTML.AppendLine("<td style='width:10% !important'>" & dr("Patient#") & "</td>")
+                        stHTML.AppendLine("<td style='width:10% !important'>" & HttpUtility.HtmlEncode(dr("Patient#")) & "</td>")
                         If Not IsDBNull(dr("PatientName")) Then
-                            stHTML.AppendLine("<td style='width:10% !important'>" & StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:10% !important'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase)) & "</td>")
                         Else
                             stHTML.AppendLine("<td style='width:10% !important'></td>")
                         End If
                         If Not IsDBNull(dr("Procedure Name")) Then
-                            stHTML.AppendLine("<td style='width:20% !important'>" & StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:20% !important'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase)) & "</td>")
                         Else
                             stHTML.AppendLine("<td style='width:20% !important'></td>")
                         End If
@@ -442,7 +475,7 @@ Public Class LP_LPAjaxRequest
                             stHTML.AppendLine("<td></td>")
                         End If
                         If Not IsDBNull(dr("Bill#")) Then
-                            stHTML.AppendLine("<td style='width:5% !important'>" & dr("Bill#") & "</td>")
+                            stHTML.AppendLine("<td style='width:5% !important'>" & HttpUtility.HtmlEncode(dr("Bill#")) & "</td>")
                         Else
                             stHTML.AppendLine("<td style='width:5% !important'></td>")
                         End If
@@ -471,14 +504,14 @@ Public Class LP_LPAjaxRequest
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td>" & CStr(index) & "</td>")
-                        stHTML.AppendLine("<td>" & dr("Patient#") & "</td>")
+                        stHTML.AppendLine("<td>" & HttpUtility.HtmlEncode(dr("Patient#")) & "</td>")
                         If Not IsDBNull(dr("PatientName")) Then
-                            stHTML.AppendLine("<td>" & StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("PatientName")), VbStrConv.ProperCase)) & "</td>")
                         Else
                             stHTML.AppendLine("<td></td>")
                         End If
                         If Not IsDBNull(dr("Procedure Name")) Then
-                            stHTML.AppendLine("<td>" & StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Name")), VbStrConv.ProperCase)) & "</td>")
                         Else
                             stHTML.AppendLine("<td></td>")
                         End If
@@ -488,7 +521,7 @@ Public Class LP_LPAjaxRequest
                             stHTML.AppendLine("<td></td>")
                         End If
                         If Not IsDBNull(dr("Bill#")) Then
-                            stHTML.AppendLine("<td style='width:5%'>" & dr("Bill#") & "</td>")
+                            stHTML.AppendLine("<td style='width:5%'>" & HttpUtility.HtmlEncode(dr("Bill#")) & "</td>")
                         Else
                             stHTML.AppendLine("<td></td>")
                         End If
@@ -516,9 +549,8 @@ Public Class LP_LPAjaxRequest
                     End If
                     precNme = CStr(ProcedureName)
                 Next
-                stHTML.AppendLine("</tbody></table>")
-                stHTML.AppendLine("  </div>")
             End If
+            stHTML.AppendLine("</tbody></table>")
             Response.Write(stHTML.ToString())
 
         Catch ex As Exception
@@ -559,11 +591,11 @@ Public Class LP_LPAjaxRequest
             stHTML.AppendLine("     <tbody >")
             If dtData.Rows.Count > 0 Then
                 For Each dr As DataRow In dtData.Rows
-                    ProcedureName = CStr(dr("Procedure Group"))
+                    ProcedureName = dr("Procedure Group").ToString()
                     If (TestName <> ProcedureName) Then
                         stHTML.AppendLine("<tr style='font-weight:bold'>")
                         If Not IsDBNull(dr("Procedure Group")) Then
-                            stHTML.AppendLine("<td style='background-color: #F5EEE3;' colspan='4'>Procedure Group : " & StrConv(CStr(dr("Procedure Group")), VbStrConv.Uppercase) & "</td>")
+                            stHTML.AppendLine("<td style='background-color: #F5EEE3;' colspan='4'>Procedure Group : " & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Group")), VbStrConv.Uppercase)) & "</td>")
                             stHTML.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td>")
                         Else
                             stHTML.AppendLine("<td  style='width:5%;background-color: #F5EEE3;' colspan='4'></td>")
@@ -574,7 +606,7 @@ Public Class LP_LPAjaxRequest
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:10%;'>" & CStr(index) & "</td>")
                         If Not IsDBNull(dr("Test Name")) Then
-                            stHTML.AppendLine("<td style='width:40%;'>" & StrConv(CStr(dr("Test Name")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:40%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Test Name")), VbStrConv.ProperCase)) & "</td>")
                         Else
                             stHTML.AppendLine("<td></td>")
                         End If
@@ -590,7 +622,7 @@ Public Class LP_LPAjaxRequest
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:10%;'>" & CStr(index) & "</td>")
                         If Not IsDBNull(dr("Test Name")) Then
-                            stHTML.AppendLine("<td style='width:40%;'>" & StrConv(CStr(dr("Test Name")), VbStrConv.ProperCase) & "</td>")
+                            stHTML.AppendLine("<td style='width:40%;'>" & HttpUtility.HtmlEncode(StrConv(CStr(dr("Test Name")), VbStrConv.ProperCase)) & "</td>")
                         Else
                             stHTML.AppendLine("<td></td>")
                         End If
@@ -604,9 +636,8 @@ Public Class LP_LPAjaxRequest
                     End If
                     TestName = CStr(ProcedureName)
                 Next
-                stHTML.AppendLine("  </tbody></table>")
-
             End If
+            stHTML.AppendLine("  </tbody></table>")
             Response.Write(stHTML.ToString())
 
         Catch ex As Exception

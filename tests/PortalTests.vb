@@ -49,17 +49,22 @@ Public Class PortalTests
 
     <Fact>
     Sub CancelledTestsHoldsOnlyTheCancelled()
-        AssertPatients(Report("LP_CancelledTestCountReport" & Hosp1Range & "&type=OP"), {"P003"}, {"P001", "P004", "P005", "P006", "P008"})
+        Dim html = Report("LP_CancelledTestCountReport" & Hosp1Range & "&type=OP")
+        AssertPatients(html, {"P003", "P009"}, {"P001", "P004", "P005", "P006", "P008"})
+        Assert.Contains(">Urea &amp; Electrolytes<", html)
     End Sub
 
     <Fact>
     Sub PendingResultsHoldsTheUncheckedWithAPatientWithoutName()
-        AssertPatients(Report("LP_PendingTestCountReport" & Hosp1Range & "&type=IP"), {"P002"}, {"P001", "P007", "P008"})
+        Dim html = Report("LP_PendingTestCountReport" & Hosp1Range & "&type=IP")
+        AssertPatients(html, {"P002"}, {"P001", "P007", "P008"})
+        Assert.Matches(">P002</td>\s*<td[^>]*></td>\s*<td[^>]*>Blood Glucose<", html)
     End Sub
 
     <Fact>
     Sub CompletedResultsHoldsTheEnteredAndChecked()
         AssertPatients(Report("LP_CompleatedTestCountReport" & Hosp1Range & "&type=OP"), {"P001"}, {"P002", "P003", "P004", "P005", "P006", "P007", "P008"})
+        Assert.Matches(">P007</td>\s*<td[^>]*></td>\s*<td[^>]*>Haemoglobin<", Report("LP_CompleatedTestCountReport" & Hosp1Range & "&type=IP"))
     End Sub
 
     <Fact>
@@ -67,6 +72,7 @@ Public Class PortalTests
         Dim html = Report("LP_ProcedureWiseCountReport" & Hosp1Range & "&type=OP")
         Assert.Contains("Procedure Group : HAEMATOLOGY", html)
         Assert.Matches(">Complete Blood Count</td>\s*<td[^>]*>2</td>", html)
+        Assert.Matches(">Vitamin D</td>\s*<td[^>]*>1</td>", html)
         Assert.DoesNotContain("BIOCHEMISTRY", html)
         Assert.DoesNotContain("Haemoglobin", html)
     End Sub
