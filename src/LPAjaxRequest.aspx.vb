@@ -37,7 +37,6 @@ Public Class LP_LPAjaxRequest
 #Region "Page Load"
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim objGenFunction As New GenFunction
-        Dim strUserCode As String
         If Len(Session("LPUserCode")) <= 0 Then
             Response.Write("Session Expired.")
             Exit Sub
@@ -119,7 +118,6 @@ Public Class LP_LPAjaxRequest
         Dim objData As New Cylaza.Sysatro.CAS.Domain.LabPortalBLL
         Dim dtData As New DataTable, objGenFunction As GenFunction
         Dim stHTML As New System.Text.StringBuilder
-        Dim rowcount As String = ""
         Dim ProcedureName As String, FromDate As DateTime
         Dim index As Integer = 0
         ProcedureName = ""
@@ -218,7 +216,6 @@ Public Class LP_LPAjaxRequest
         Dim objData As New Cylaza.Sysatro.CAS.Domain.LabPortalBLL
         Dim dtData As New DataTable, objGenFunction As GenFunction
         Dim stHTML As New System.Text.StringBuilder
-        Dim rowcount As String = ""
         Dim ProcedureName As String, FromDate As DateTime
         Dim index As Integer = 0
         ProcedureName = ""
@@ -318,7 +315,6 @@ Public Class LP_LPAjaxRequest
         Dim objData As New Cylaza.Sysatro.CAS.Domain.LabPortalBLL
         Dim dtData As New DataTable, objGenFunction As GenFunction
         Dim stHTML As New System.Text.StringBuilder
-        Dim rowcount As String = ""
         Dim ProcedureName As String, FromDate As DateTime
         Dim index As Integer = 0
         ProcedureName = ""
@@ -419,7 +415,6 @@ Public Class LP_LPAjaxRequest
         Dim objData As New Cylaza.Sysatro.CAS.Domain.LabPortalBLL
         Dim dtData As New DataTable, objGenFunction As GenFunction
         Dim stHTML As New System.Text.StringBuilder
-        Dim rowcount As String = ""
         Dim ProcedureName As String, FromDate As DateTime
         Dim index As Integer = 0
         ProcedureName = ""
@@ -562,7 +557,6 @@ Public Class LP_LPAjaxRequest
         Dim objData As New Cylaza.Sysatro.CAS.Domain.LabPortalBLL
         Dim dtData As New DataTable, objGenFunction As GenFunction
         Dim stHTML As New System.Text.StringBuilder
-        Dim rowcount As String = ""
         Dim ProcedureName As String, FromDate As DateTime
         Dim index As Integer = 0
         ProcedureName = ""
