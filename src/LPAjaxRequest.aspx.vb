@@ -121,7 +121,7 @@ Public Class LP_LPAjaxRequest
         Dim ProcedureName As String, FromDate As DateTime
         Dim index As Integer = 0
         ProcedureName = ""
-        Dim precNme As String = ""
+        Dim PrevProcedureName As String = ""
         objGenFunction = New GenFunction
         objGenFunction.ConvertToDate(frmdate, FromDate, "dd/MM/yyyy")
         Dim ToDate As DateTime
@@ -148,7 +148,7 @@ Public Class LP_LPAjaxRequest
             If dtData.Rows.Count > 0 Then
                 For Each dr As DataRow In dtData.Rows
                     ProcedureName = dr("Procedure Name").ToString()
-                    If (precNme <> ProcedureName) Then
+                    If (PrevProcedureName <> ProcedureName) Then
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
@@ -201,7 +201,7 @@ Public Class LP_LPAjaxRequest
                         End If
                         stHTML.AppendLine("</tr>")
                     End If
-                    precNme = CStr(ProcedureName)
+                    PrevProcedureName = CStr(ProcedureName)
                 Next
             End If
             stHTML.AppendLine("  </tbody></table>")
@@ -219,7 +219,7 @@ Public Class LP_LPAjaxRequest
         Dim ProcedureName As String, FromDate As DateTime
         Dim index As Integer = 0
         ProcedureName = ""
-        Dim precNme As String = ""
+        Dim PrevProcedureName As String = ""
         objGenFunction = New GenFunction
         objGenFunction.ConvertToDate(frmdate, FromDate, "dd/MM/yyyy")
         Dim ToDate As DateTime
@@ -246,7 +246,7 @@ Public Class LP_LPAjaxRequest
             If dtData.Rows.Count > 0 Then
                 For Each dr As DataRow In dtData.Rows
                     ProcedureName = dr("Procedure Name").ToString()
-                    If (precNme <> ProcedureName) Then
+                    If (PrevProcedureName <> ProcedureName) Then
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
@@ -300,7 +300,7 @@ Public Class LP_LPAjaxRequest
 
                         stHTML.AppendLine("</tr>")
                     End If
-                    precNme = CStr(ProcedureName)
+                    PrevProcedureName = CStr(ProcedureName)
                 Next
             End If
             stHTML.AppendLine("  </tbody></table>")
@@ -318,7 +318,7 @@ Public Class LP_LPAjaxRequest
         Dim ProcedureName As String, FromDate As DateTime
         Dim index As Integer = 0
         ProcedureName = ""
-        Dim precNme As String = ""
+        Dim PrevProcedureName As String = ""
         objGenFunction = New GenFunction
         objGenFunction.ConvertToDate(frmdate, FromDate, "dd/MM/yyyy")
         Dim ToDate As DateTime
@@ -346,7 +346,7 @@ Public Class LP_LPAjaxRequest
             If dtData.Rows.Count > 0 Then
                 For Each dr As DataRow In dtData.Rows
                     ProcedureName = dr("Procedure Name").ToString()
-                    If (precNme <> ProcedureName) Then
+                    If (PrevProcedureName <> ProcedureName) Then
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:5%;'>" & CStr(index) & "</td>")
@@ -400,7 +400,7 @@ Public Class LP_LPAjaxRequest
 
                         stHTML.AppendLine("</tr>")
                     End If
-                    precNme = CStr(ProcedureName)
+                    PrevProcedureName = CStr(ProcedureName)
                 Next
             End If
             stHTML.AppendLine("  </tbody></table>")
@@ -418,7 +418,7 @@ Public Class LP_LPAjaxRequest
         Dim ProcedureName As String, FromDate As DateTime
         Dim index As Integer = 0
         ProcedureName = ""
-        Dim precNme As String = ""
+        Dim PrevProcedureName As String = ""
         objGenFunction = New GenFunction
         objGenFunction.ConvertToDate(frmdate, FromDate, "dd/MM/yyyy")
         Dim ToDate As DateTime
@@ -449,7 +449,7 @@ Public Class LP_LPAjaxRequest
             If dtData.Rows.Count > 0 Then
                 For Each dr As DataRow In dtData.Rows
                     ProcedureName = dr("Procedure Name").ToString()
-                    If (precNme <> ProcedureName) Then
+                    If (PrevProcedureName <> ProcedureName) Then
                         index = index + 1
                         stHTML.AppendLine("<tr>")
                         stHTML.AppendLine("<td style='width:1% !important'>" & CStr(index) & "</td>")
@@ -542,7 +542,7 @@ Public Class LP_LPAjaxRequest
                         End If
                         stHTML.AppendLine("</tr>")
                     End If
-                    precNme = CStr(ProcedureName)
+                    PrevProcedureName = CStr(ProcedureName)
                 Next
             End If
             stHTML.AppendLine("</tbody></table>")
@@ -557,10 +557,10 @@ Public Class LP_LPAjaxRequest
         Dim objData As New Cylaza.Sysatro.CAS.Domain.LabPortalBLL
         Dim dtData As New DataTable, objGenFunction As GenFunction
         Dim stHTML As New System.Text.StringBuilder
-        Dim ProcedureName As String, FromDate As DateTime
+        Dim ProcedureGroup As String, FromDate As DateTime
         Dim index As Integer = 0
-        ProcedureName = ""
-        Dim TestName As String = ""
+        ProcedureGroup = ""
+        Dim PrevProcedureGroup As String = ""
         objGenFunction = New GenFunction
         objGenFunction.ConvertToDate(frmdate, FromDate, "dd/MM/yyyy")
         Dim ToDate As DateTime
@@ -585,8 +585,8 @@ Public Class LP_LPAjaxRequest
             stHTML.AppendLine("     <tbody >")
             If dtData.Rows.Count > 0 Then
                 For Each dr As DataRow In dtData.Rows
-                    ProcedureName = dr("Procedure Group").ToString()
-                    If (TestName <> ProcedureName) Then
+                    ProcedureGroup = dr("Procedure Group").ToString()
+                    If (PrevProcedureGroup <> ProcedureGroup) Then
                         stHTML.AppendLine("<tr style='font-weight:bold'>")
                         If Not IsDBNull(dr("Procedure Group")) Then
                             stHTML.AppendLine("<td style='background-color: #F5EEE3;' colspan='4'>Procedure Group : " & HttpUtility.HtmlEncode(StrConv(CStr(dr("Procedure Group")), VbStrConv.Uppercase)) & "</td>")
@@ -628,7 +628,7 @@ Public Class LP_LPAjaxRequest
                         stHTML.AppendLine("<td style='width:10%;'>&nbsp;&nbsp;&nbsp;&nbsp;</td>")
                         stHTML.AppendLine("</tr>")
                     End If
-                    TestName = CStr(ProcedureName)
+                    PrevProcedureGroup = CStr(ProcedureGroup)
                 Next
             End If
             stHTML.AppendLine("  </tbody></table>")
