@@ -201,7 +201,7 @@ Public Class LP_LPAjaxRequest
                         End If
                         stHTML.AppendLine("</tr>")
                     End If
-                    PrevProcedureName = CStr(ProcedureName)
+                    PrevProcedureName = ProcedureName
                 Next
             End If
             stHTML.AppendLine("  </tbody></table>")
@@ -300,7 +300,7 @@ Public Class LP_LPAjaxRequest
 
                         stHTML.AppendLine("</tr>")
                     End If
-                    PrevProcedureName = CStr(ProcedureName)
+                    PrevProcedureName = ProcedureName
                 Next
             End If
             stHTML.AppendLine("  </tbody></table>")
@@ -400,7 +400,7 @@ Public Class LP_LPAjaxRequest
 
                         stHTML.AppendLine("</tr>")
                     End If
-                    PrevProcedureName = CStr(ProcedureName)
+                    PrevProcedureName = ProcedureName
                 Next
             End If
             stHTML.AppendLine("  </tbody></table>")
@@ -542,7 +542,7 @@ Public Class LP_LPAjaxRequest
                         End If
                         stHTML.AppendLine("</tr>")
                     End If
-                    PrevProcedureName = CStr(ProcedureName)
+                    PrevProcedureName = ProcedureName
                 Next
             End If
             stHTML.AppendLine("</tbody></table>")
@@ -628,7 +628,7 @@ Public Class LP_LPAjaxRequest
                         stHTML.AppendLine("<td style='width:10%;'>&nbsp;&nbsp;&nbsp;&nbsp;</td>")
                         stHTML.AppendLine("</tr>")
                     End If
-                    PrevProcedureGroup = CStr(ProcedureGroup)
+                    PrevProcedureGroup = ProcedureGroup
                 Next
             End If
             stHTML.AppendLine("  </tbody></table>")
