@@ -10,7 +10,6 @@ FCGI_PORT=${FCGI_PORT:-9000}
 prefix=$(mktemp -d)
 mkdir "$prefix/tmp"
 sed -e "s|@PORT@|$PORT|" -e "s|@FCGI_PORT@|$FCGI_PORT|" -e "s|@APP@|$APP|" "$here/nginx.conf" > "$prefix/nginx.conf"
-export MONO_IOMAP=all
 fastcgi-mono-server4 /applications=/:"$APP" /socket=tcp:127.0.0.1:"$FCGI_PORT" &
 fcgi=$!
 nginx -p "$prefix" -c "$prefix/nginx.conf" &
